@@ -17,7 +17,8 @@ Public Class FormDebug
     Public Sub Check_StopFile()
         If IO.File.Exists(ConfigPath & "\" & CloudBackupStop_file) Then
             JboxSync_TimerStop()
-            Application.Exit()
+            'TimerSync_Tick の Application.DoEvents() が終了要求を消すため、メッセージループが空いてから終了
+            AddHandler Application.Idle, Sub(sender, e) Application.Exit()
         End If
     End Sub
 

@@ -3,6 +3,8 @@ Module JboxSyncStart
     Public Sub Main()
         ConfigPath = Application.StartupPath
         make_SyncGuid()
+        'フォームなしの Application.Run() では Await の戻り先がUIスレッドにならないため設定
+        System.Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
         AddHandler Application.Idle, AddressOf JboxSync_Start
         Application.Run()
     End Sub
