@@ -3,6 +3,7 @@
 ''' </summary>
 Public Class FormDebug
     Inherits Form
+
     Friend TextDebug As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Both, .Dock = DockStyle.Fill, .ReadOnly = True}
 
     Public Sub New()
