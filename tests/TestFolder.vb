@@ -12,6 +12,8 @@ Module TestFolder
         File.WriteAllText(Path.Combine(dir, "CloudBackup.conf"), "JboxSyncURL=" & cloudHost & ":5080/Sync/" & vbLf & "JboxSyncHttps=Off" & vbLf & confLines)
         ConfigPath = dir
         ConfVal.Clear()
+        ' the debug window made on a test's thread must not take the awaits of the tests to a thread with no message loop
+        System.Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
         DebugOn = False
         Return dir
     End Function
