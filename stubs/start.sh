@@ -4,7 +4,7 @@
 set -euo pipefail
 stubs=$(cd "$(dirname "$0")" && pwd)
 run=/tmp/jbox-stubs
-packages="mono-complete xvfb xauth unixodbc odbc-postgresql postgresql tinyproxy curl"
+packages="mono-complete xvfb xauth fonts-ipafont-gothic unixodbc odbc-postgresql postgresql tinyproxy curl"
 if ! dpkg -s $packages >/dev/null 2>&1; then
     apt-get update
     DEBIAN_FRONTEND=noninteractive apt-get install -y --no-install-recommends $packages
@@ -23,7 +23,9 @@ as_postgres -tAc "SELECT 1 FROM pg_database WHERE datname = 'tosho'" | grep -q 1
     as_postgres -c "CREATE DATABASE tosho OWNER jboxuser"
 PGOPTIONS='-c client_min_messages=warning' PGPASSWORD='<DB_PASSWORD_70>' psql -q -h localhost -p 5432 -U jboxuser -d tosho -f "$stubs/jbox-db.sql"
 
-# The office proxy.
+# The office proxy. Mono sends requests for 127.0.0.1 and localhost past any proxy, and resolves the machine's own
+# host name to its interface address: the name jbox-cloud reaches the cloud stand-in on loopback, through a proxy too.
+grep -q "jbox-cloud" /etc/hosts || echo "127.0.0.1 jbox-cloud" >> /etc/hosts
 [ -f "$run/tinyproxy.pid" ] && kill -0 "$(cat "$run/tinyproxy.pid")" 2>/dev/null || tinyproxy -c "$stubs/tinyproxy.conf"
 
 # The cloud backup server, holding the sample library's account.
