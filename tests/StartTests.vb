@@ -15,12 +15,19 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub StopFile_EndsTheRunningProgramAtATick()
+    Public Sub Program_UploadsAtATick_ThenEndsOnTheStopFileAtALaterTick()
         Dim dir = NewConfigPath()
-        File.WriteAllText(Path.Combine(dir, CloudBackupStop_file), "")
+        Dim name = Guid.NewGuid().ToString("N") & ".img"
+        BackupFile(dir, name, 100)
         Using program = StartProgram(dir)
-            Assert.False(program.WaitForExit(5000))
-            Assert.True(program.WaitForExit(JboxSyncTimerInerval + 20000))
+            Try
+                Assert.False(program.WaitForExit(JboxSyncTimerInerval + 10000))
+                Assert.True(File.Exists(Path.Combine(CloudStore, name)))
+                File.WriteAllText(Path.Combine(dir, CloudBackupStop_file), "")
+                Assert.True(program.WaitForExit(JboxSyncTimerInerval + 10000))
+            Finally
+                If Not program.HasExited Then program.Kill()
+            End Try
         End Using
     End Sub
 
