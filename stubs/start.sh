@@ -4,7 +4,7 @@
 set -euo pipefail
 stubs=$(cd "$(dirname "$0")" && pwd)
 run=/tmp/jbox-stubs
-packages="mono-complete xvfb xauth fonts-ipafont-gothic unixodbc odbc-postgresql postgresql tinyproxy curl"
+packages="mono-complete xvfb xauth fonts-ipafont-gothic unixodbc odbc-postgresql postgresql tinyproxy-bin curl"
 if ! dpkg -s $packages >/dev/null 2>&1; then
     apt-get update
     DEBIAN_FRONTEND=noninteractive apt-get install -y --no-install-recommends $packages
