@@ -39,15 +39,12 @@ Module Program
                     SyncLock received
                         received.TryGetValue(partPath, total)
                         total += upload.Length
-                        received(partPath) = total
+                        If total >= fileSize Then received.Remove(partPath) Else received(partPath) = total
                     End SyncLock
                     If total >= fileSize Then
                         Dim target = Path.Combine(store, name)
                         File.Move(partPath, target, True)
                         File.SetLastWriteTime(target, DateTime.ParseExact(form("FileDate").ToString(), DateFormat, Nothing))
-                        SyncLock received
-                            received.Remove(partPath)
-                        End SyncLock
                         Await ctx.Response.WriteAsync("Upload OK " & name & "<BR>")
                     Else
                         Await ctx.Response.WriteAsync("Upload Part " & name & " " & total & "/" & fileSize & "<BR>")
