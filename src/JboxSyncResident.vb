@@ -321,7 +321,11 @@ Module JboxSyncResident
             odbcComm = odbcCon.CreateCommand()
             odbcComm.CommandText = "SELECT license_key,passwd,libname FROM m_library"
             odbcReader = odbcComm.ExecuteReader()
-            odbcReader.Read()
+            If Not odbcReader.Read() Then
+                odbcReader.Close()
+                DsnClose75()
+                Return False
+            End If
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "license_key = " & odbcReader.Item("license_key").ToString)
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "passwd      = " & "********")
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "libname     = " & odbcReader.Item("libname").ToString)
@@ -332,7 +336,11 @@ Module JboxSyncResident
 
             odbcComm.CommandText = "SELECT proxy_addr,proxy_port,protocol,proxy_basic,proxy_user,proxy_password FROM m_network"
             odbcReader = odbcComm.ExecuteReader()
-            odbcReader.Read()
+            If Not odbcReader.Read() Then
+                odbcReader.Close()
+                DsnClose75()
+                Return False
+            End If
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "proxy_addr      = " & odbcReader.Item("proxy_addr").ToString)
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "proxy_port      = " & odbcReader.Item("proxy_port").ToString)
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "protocol        = " & odbcReader.Item("protocol").ToString)
@@ -351,7 +359,11 @@ Module JboxSyncResident
             odbcComm = odbcCon.CreateCommand()
             odbcComm.CommandText = "SELECT license_key,passwd,libname FROM m_library"
             odbcReader = odbcComm.ExecuteReader()
-            odbcReader.Read()
+            If Not odbcReader.Read() Then
+                odbcReader.Close()
+                DsnClose70()
+                Return False
+            End If
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "license_key = " & odbcReader.Item("license_key").ToString)
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "passwd      = " & "********")
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "libname     = " & odbcReader.Item("libname").ToString)
@@ -362,7 +374,11 @@ Module JboxSyncResident
 
             odbcComm.CommandText = "SELECT proxy_addr,proxy_port,protocol,proxy_basic,proxy_user,proxy_password FROM m_network"
             odbcReader = odbcComm.ExecuteReader()
-            odbcReader.Read()
+            If Not odbcReader.Read() Then
+                odbcReader.Close()
+                DsnClose70()
+                Return False
+            End If
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "proxy_addr      = " & odbcReader.Item("proxy_addr").ToString)
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "proxy_port      = " & odbcReader.Item("proxy_port").ToString)
             FormDebug.DispDebugMessage(DebugF_JboxConfig, "protocol        = " & odbcReader.Item("protocol").ToString)

@@ -15,7 +15,7 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub LoadConf_RefusedByTheDatabase_LeavesSettingsUnreadUntilTheNextReload()
+    Public Sub LoadConf_RefusedOrWithoutARow_LeavesSettingsUnreadUntilTheNextReload()
         NewConfigPath()
         LoadJboxConf()
         Dim password70 = DbPassword70
@@ -28,6 +28,15 @@ Public Class DatabaseTests
             Assert.Equal(ReloadConfCountLimit, ReloadConfCount)
         Finally
             DbPassword70 = password70
+        End Try
+
+        ' a table without its row reads as unread too, and the connection is closed
+        JboxSql("DELETE FROM m_network")
+        Try
+            Assert.False(ReadConfigDatabase())
+            Assert.Equal(Data.ConnectionState.Closed, odbcCon.State)
+        Finally
+            JboxSql("INSERT INTO m_network VALUES (?, ?, ?, ?, ?, ?)", "", "", "http", "0", "", "")
         End Try
         LoadConf()
         Assert.True(ConfigRady)

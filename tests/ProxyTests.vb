@@ -15,15 +15,7 @@ Public Class ProxyTests
     End Function
 
     Private Shared Sub SetJboxProxy(addr As String, port As String, basic As String, user As String, password As String)
-        Assert.True(DsnOpen70())
-        Using command = odbcCon.CreateCommand()
-            command.CommandText = "UPDATE m_network SET proxy_addr = ?, proxy_port = ?, proxy_basic = ?, proxy_user = ?, proxy_password = ?"
-            For Each value In {addr, port, basic, user, password}
-                command.Parameters.AddWithValue("", value)
-            Next
-            command.ExecuteNonQuery()
-        End Using
-        DsnClose70()
+        JboxSql("UPDATE m_network SET proxy_addr = ?, proxy_port = ?, proxy_basic = ?, proxy_user = ?, proxy_password = ?", addr, port, basic, user, password)
     End Sub
 
     <Fact>

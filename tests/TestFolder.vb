@@ -26,6 +26,19 @@ Module TestFolder
         Return started
     End Function
 
+    ''' <summary>One statement on JBOX's database, over the program's own connection.</summary>
+    Public Sub JboxSql(sql As String, ParamArray values() As String)
+        Assert.True(DsnOpen70())
+        Using command = odbcCon.CreateCommand()
+            command.CommandText = sql
+            For Each value In values
+                command.Parameters.AddWithValue("", value)
+            Next
+            command.ExecuteNonQuery()
+        End Using
+        DsnClose70()
+    End Sub
+
     Public Function BackupFile(dir As String, name As String, size As Integer) As String
         Dim bytes(size - 1) As Byte
         Call New Random().NextBytes(bytes)
