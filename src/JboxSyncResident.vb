@@ -814,7 +814,15 @@ Module JboxSyncResident
 
     Public Async Function SyncFile1httpDiv(n As Integer, fn As String, fnp As String, fd As String, FileSize As Integer, FilePoint As Integer) As Task(Of SyncFileResult)
 
-        Dim client2 As New System.Net.Http.HttpClient()
+        Dim handler As New System.Net.Http.HttpClientHandler
+        Select Case HttpProxyActiveMode
+            Case HttpProxyMode.HttpsProxyCnf, HttpProxyMode.HttpsProxyJDb
+                handler.Proxy = New System.Net.WebProxy(HttpProxy_proxy_url)
+                handler.Proxy.Credentials = New System.Net.NetworkCredential(HttpProxy_proxy_id, HttpProxy_proxy_pw)
+            Case HttpProxyMode.HttpProxyNocheck, HttpProxyMode.HttpsProxyNon
+                handler.UseProxy = False
+        End Select
+        Dim client2 As New System.Net.Http.HttpClient(handler)
         Dim contents As New System.Net.Http.MultipartFormDataContent()
         Dim res As String = ""
         Dim Mode As String = "DIV"
