@@ -809,6 +809,7 @@ Module JboxSyncResident
                     End If
             End Select
         Loop
+        SyncFile1http_SendSizeTmp = SendSizeMax
         Return resSendResult
     End Function
 

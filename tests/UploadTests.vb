@@ -51,7 +51,8 @@ Public Class UploadTests
         SyncFile1http_SendSizeTmp = SendSizeMax
         Try
             Assert.Equal(SyncFileResult.SendNg, Await SyncFile1http(1, "unsent.img"))
-            Assert.InRange(SyncFile1http_SendSizeTmp, SendSizeMin \ 2, SendSizeMin - 1)
+            ' given up below the smallest piece; the next file starts again from the whole piece
+            Assert.Equal(SendSizeMax, SyncFile1http_SendSizeTmp)
         Finally
             SyncFile1http_SendSizeTmp = SendSizeMax
         End Try
