@@ -769,6 +769,7 @@ Module JboxSyncResident
         Catch ex As Exception
 
         End Try
+        client.Dispose()
 
         Return res
     End Function
@@ -871,6 +872,7 @@ Module JboxSyncResident
                 Dim result2 As System.Net.Http.HttpResponseMessage = Await client2.PostAsync(SyncUri, contents)
                 '結果を取り出し
                 res = Await result2.Content.ReadAsStringAsync()
+                If Not result2.IsSuccessStatusCode Then Return SyncFileResult.SendNg
             Catch ex As Exception
                 Return SyncFileResult.SendNg
             End Try
@@ -879,6 +881,8 @@ Module JboxSyncResident
 
             Return resSendResult
         Catch ex As Exception
+        Finally
+            client2.Dispose()
         End Try
 
         Return SyncFileResult.SendNg
