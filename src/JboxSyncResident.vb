@@ -608,6 +608,7 @@ Module JboxSyncResident
         Catch ex As Exception
 
         End Try
+        client2.Dispose()
 
         Dim mResult As Match = Regex.Match(res, "Auth Error 001")
         If mResult.Success Then
@@ -654,6 +655,7 @@ Module JboxSyncResident
         Catch ex As Exception
 
         End Try
+        client2.Dispose()
 
         Result = Regex.Match(res, "Auth Error 001")
         If Result.Success Then
