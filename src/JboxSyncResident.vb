@@ -25,15 +25,7 @@ Module JboxSyncResident
     Public DebugF_SystemFlag As Boolean = False
     Public DebugF_ProxyMode As Boolean = False
     Public DebugF_ProxyTest As Boolean = False
-    Public _debugF_SyncGoFlag As Boolean = False
-    Public Property DebugF_SyncGoFlag As Boolean
-        Get
-            Return _debugF_SyncGoFlag
-        End Get
-        Set(ByVal value As Boolean)
-            _debugF_SyncGoFlag = value
-        End Set
-    End Property
+    Public Property DebugF_SyncGoFlag As Boolean = False
 
     Public DebugF_JboxConfig As Boolean = False
     Public DebugFlag As Integer = CInt(DebugF_SendFileList)
