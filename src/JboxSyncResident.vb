@@ -476,9 +476,7 @@ Module JboxSyncResident
         ReloadConfCount -= 1
         If ReloadConfCount <= 0 Then
             LoadConf()
-            Dim Result As HttpProxyMode = Await SetHttpProxy()     'プロキシー確認
-            If Result = HttpProxyMode.HttpProxyNocheck Then
-            End If
+            Await SetHttpProxy()     'プロキシー確認
         End If
 
         FormDebug.DispDebugMessage(DebugF_SystemFlag, "ReloadConfCount =" & ReloadConfCount.ToString)
@@ -520,7 +518,6 @@ Module JboxSyncResident
     Private Async Function TestProxy_HttpsProxyCnf() As Task(Of Boolean)
         'Proxy設定使用確認
 
-        Dim respons As String = ""
         Dim WProxy_proxy_http As String
         Dim WProxy_proxy_port As String
         Dim WProxy_proxy_id As String
@@ -549,7 +546,6 @@ Module JboxSyncResident
     Private Async Function TestProxy_HttpsProxyJDb() As Task(Of Boolean)
         'Proxy JBOX設定使用確認
 
-        Dim respons As String = ""
         Dim WProxy_proxy_http As String
         Dim WProxy_proxy_port As String
         Dim WProxy_proxy_id As String
@@ -582,7 +578,6 @@ Module JboxSyncResident
     Private Async Function TestProxy_HttpsProxySys() As Task(Of Boolean)
         'Proxy Windows設定使用確認
 
-        Dim respons As String = ""
 
         Dim client2 As New System.Net.Http.HttpClient()
         Dim contents As New System.Net.Http.MultipartFormDataContent()
@@ -612,7 +607,6 @@ Module JboxSyncResident
     Private Async Function TestProxy_HttpsProxy(Proxy_http As String, Proxy_port As String, Proxy_id As String, Proxy_pw As String, SyncUri As String) As Task(Of Boolean)
         'ProxyJBOX設定使用
 
-        Dim respons As String = ""
         Dim handler As New System.Net.Http.HttpClientHandler
 
         FormDebug.DispDebugMessage(DebugF_ProxyTest, "TestProxy_HttpsProxy(" & Proxy_http & " , " & Proxy_port & " , " & Proxy_id & " , " & "********" & " , " & SyncUri & " )")
@@ -719,7 +713,6 @@ Module JboxSyncResident
     End Function
 
     Public Async Function CheckBackupFileHttp() As Task(Of String)
-        Dim respons As String = ""
         Dim handler As System.Net.Http.HttpClientHandler
         Dim client As System.Net.Http.HttpClient
 
@@ -822,7 +815,6 @@ Module JboxSyncResident
         Dim contents As New System.Net.Http.MultipartFormDataContent()
         Dim res As String = ""
         Dim Mode As String = "DIV"
-        Dim resFilePointE As String = ""
 
         Dim resSendResult As SyncFileResult = SyncFileResult.SendDv
 
