@@ -135,20 +135,15 @@ Module JboxSyncResident
 
     Public Function MakeSyncUrl() As String
         Dim retStr As String = ""
-        Dim Key As String
 
-        Key = "JboxSyncURL"
-        If ConfigReadEnv(Key).Length > 0 Then
-            Key = "JboxSyncHttps"
-            If ConfigReadEnv(Key) = "On" Then
-                Key = "JboxSyncURL"
-                retStr = "https://" & ConfigReadEnv(Key) & "?ID=" & Db_license_key
+        If ConfigReadEnv("JboxSyncURL").Length > 0 Then
+            If ConfigReadEnv("JboxSyncHttps") = "On" Then
+                retStr = "https://" & ConfigReadEnv("JboxSyncURL") & "?ID=" & Db_license_key
             Else
-                Key = "JboxSyncURL"
-                retStr = "http://" & ConfigReadEnv(Key) & "?ID=" & Db_license_key
+                retStr = "http://" & ConfigReadEnv("JboxSyncURL") & "?ID=" & Db_license_key
             End If
         Else
-            retStr = "https://cloud-backup.example/Sync/" & "?ID=" & Db_license_key
+            retStr = CloudUriDef & "?ID=" & Db_license_key
         End If
         Return retStr
     End Function
