@@ -219,7 +219,6 @@ Module JboxSyncResident
                         DbServer = Mid(_buf, pos + 1).Trim
                         If String.Compare("(local)", DbServer, True) = 0 Then DbServer = "localhost"
                     End If
-                Else
                 End If
             End While
             _sr.Close()
@@ -268,7 +267,6 @@ Module JboxSyncResident
                 Var = Mid(buf, 1, pos - 1).Trim
                 Val = Mid(buf, pos + 1).Trim
                 ConfigWriteEnv(Var, Val)
-            Else
             End If
         End While
 
@@ -784,7 +782,7 @@ Module JboxSyncResident
                     '送信時区切り
                     make_SyncGuid()
 
-                    SyncFile1http_SendSizeTmp = CInt(SyncFile1http_SendSizeTmp \ 2)
+                    SyncFile1http_SendSizeTmp = SyncFile1http_SendSizeTmp \ 2
                     SyncFile1http_FilePointS = 0
                     If SyncFile1http_SendSizeTmp < SendSizeMin Then
                         resSendResult = SyncFileResult.SendNg
