@@ -815,7 +815,7 @@ Module JboxSyncResident
             '分割ファイル取得
             Dim _SendSizeTmp As Integer
 
-            Using sampleFile As New FileStream(fnp, FileMode.Open, FileAccess.Read)
+            Using backupFile As New FileStream(fnp, FileMode.Open, FileAccess.Read)
                 _SendSizeTmp = SyncFile1http_SendSizeTmp
                 If FileSize <= FilePoint + _SendSizeTmp Then
                     If FilePoint = 0 Then
@@ -837,8 +837,8 @@ Module JboxSyncResident
                 contents.Add(New System.Net.Http.StringContent(_SendSizeTmp.ToString), "SizeDiv")
                 contents.Add(New System.Net.Http.StringContent(Mode), "Mode")
 
-                sampleFile.Seek(FilePoint, System.IO.SeekOrigin.Begin)
-                sampleFile.Read(SyncFile1http_Buffer, 0, _SendSizeTmp)
+                backupFile.Seek(FilePoint, System.IO.SeekOrigin.Begin)
+                backupFile.Read(SyncFile1http_Buffer, 0, _SendSizeTmp)
 
                 Dim content As New System.Net.Http.ByteArrayContent(SyncFile1http_Buffer, 0, _SendSizeTmp)
                 content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue("application/octet-stream")
