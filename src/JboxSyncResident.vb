@@ -571,7 +571,6 @@ Module JboxSyncResident
     Private Async Function TestProxy_HttpsProxySys() As Task(Of Boolean)
         'Proxy Windows設定使用確認
 
-
         Dim client2 As New System.Net.Http.HttpClient()
         Dim contents As New System.Net.Http.MultipartFormDataContent()
         Dim res As String = ""
